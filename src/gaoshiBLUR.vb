@@ -104,9 +104,9 @@ Public Class gaoshiBLUR
                     cpos = cpos + x
                 End If
 
-                ' Weights are stored as integers times 1000, so this turns them back into
-                ' fractions that add up to about 1.
-                rd2 = gaussMatrix(n2) / 1000.0#
+                ' Weights are stored as rounded integers; dividing by their total, nuclear, turns
+                ' them into fractions that add up to 1.
+                rd2 = gaussMatrix(n2) / nuclear
                 rsum += dvalues(cpos).R * rd2
                 gsum += dvalues(cpos).G * rd2
                 bsum += dvalues(cpos).B * rd2

@@ -36,4 +36,27 @@ Public Class gaoshiBLURTests
         Assert.True(wide.GetPixel(12, 6).R > 0)
     End Sub
 
+    ' Neighbours outside the picture take the centre pixel's value, and the weights add up to 1.
+    <Fact>
+    Public Sub UniformPictureStaysTheSameAndRadiusZeroChangesNothing()
+        Dim grey = Color.FromArgb(255, 128, 128, 128)
+        Dim bmp As New Bitmap(10, 10)
+        For y = 0 To 9
+            For x = 0 To 9
+                bmp.SetPixel(x, y, grey)
+            Next
+        Next
+        Dim blur As New gaoshiBLUR()
+        blur.MaskShadow(bmp)
+        For Each p In {New Point(0, 0), New Point(9, 0), New Point(5, 5), New Point(9, 9)}
+            Assert.Equal(grey, bmp.GetPixel(p.X, p.Y))
+        Next
+
+        Dim sharp = Edge(30, 12, 15)
+        blur.Radius = 0
+        blur.MaskShadow(sharp)
+        Assert.Equal(Color.Black.ToArgb(), sharp.GetPixel(14, 6).ToArgb())
+        Assert.Equal(Color.White.ToArgb(), sharp.GetPixel(15, 6).ToArgb())
+    End Sub
+
 End Class
