@@ -1,11 +1,11 @@
 Public Class gaoshiBLURTests
 
-    ' An opaque picture, black left of column edgeX and white from it on.
-    Private Function Edge(w As Integer, h As Integer, edgeX As Integer) As Bitmap
+    ' A picture in the colour left before column edgeX and white from it on.
+    Private Function Picture(w As Integer, h As Integer, edgeX As Integer, left As Color) As Bitmap
         Dim bmp As New Bitmap(w, h)
         For y = 0 To h - 1
             For x = 0 To w - 1
-                bmp.SetPixel(x, y, If(x < edgeX, Color.Black, Color.White))
+                bmp.SetPixel(x, y, If(x < edgeX, left, Color.White))
             Next
         Next
         Return bmp
@@ -13,7 +13,7 @@ Public Class gaoshiBLURTests
 
     <Fact>
     Public Sub MaskShadowBlursASharpEdgeInPlaceAndInNewbmp()
-        Dim bmp = Edge(30, 12, 15)
+        Dim bmp = Picture(30, 12, 15, Color.Black)
         Dim blur As New gaoshiBLUR()
         blur.MaskShadow(bmp)
         Dim g = bmp.GetPixel(14, 6).R
@@ -27,10 +27,10 @@ Public Class gaoshiBLURTests
     Public Sub LargerRadiusSpreadsFarther()
         Dim blur As New gaoshiBLUR()
         blur.Radius = 1
-        Dim narrow = Edge(30, 12, 15)
+        Dim narrow = Picture(30, 12, 15, Color.Black)
         blur.MaskShadow(narrow)
         blur.Radius = 5
-        Dim wide = Edge(30, 12, 15)
+        Dim wide = Picture(30, 12, 15, Color.Black)
         blur.MaskShadow(wide)
         Assert.Equal(0, narrow.GetPixel(12, 6).R)
         Assert.True(wide.GetPixel(12, 6).R > 0)
@@ -40,19 +40,14 @@ Public Class gaoshiBLURTests
     <Fact>
     Public Sub UniformPictureStaysTheSameAndRadiusZeroChangesNothing()
         Dim grey = Color.FromArgb(255, 128, 128, 128)
-        Dim bmp As New Bitmap(10, 10)
-        For y = 0 To 9
-            For x = 0 To 9
-                bmp.SetPixel(x, y, grey)
-            Next
-        Next
+        Dim bmp = Picture(10, 10, 10, grey)
         Dim blur As New gaoshiBLUR()
         blur.MaskShadow(bmp)
         For Each p In {New Point(0, 0), New Point(9, 0), New Point(5, 5), New Point(9, 9)}
             Assert.Equal(grey, bmp.GetPixel(p.X, p.Y))
         Next
 
-        Dim sharp = Edge(30, 12, 15)
+        Dim sharp = Picture(30, 12, 15, Color.Black)
         blur.Radius = 0
         blur.MaskShadow(sharp)
         Assert.Equal(Color.Black.ToArgb(), sharp.GetPixel(14, 6).ToArgb())
