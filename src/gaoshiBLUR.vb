@@ -6,8 +6,8 @@ Public Class gaoshiBLUR
 
     Public newbmp As Bitmap
     Private m_radius As Integer = 5
-    Private gaussMatrix() As Integer
-    Private nuclear As Integer = 0
+    Private gaussMatrix() As Double
+    Private nuclear As Double = 0
 
     <StructLayout(LayoutKind.Explicit)> _
     Structure rgbA
@@ -104,8 +104,8 @@ Public Class gaoshiBLUR
                     cpos = cpos + x
                 End If
 
-                ' Weights are stored as rounded integers; dividing by their total, nuclear, turns
-                ' them into fractions that add up to 1.
+                ' Dividing each weight by their total, nuclear, turns them into fractions that add
+                ' up to 1.
                 rd2 = gaussMatrix(n2) / nuclear
                 rsum += dvalues(cpos).R * rd2
                 gsum += dvalues(cpos).G * rd2
@@ -144,7 +144,6 @@ Public Class gaoshiBLUR
 
         For i = -Radius To Radius
             For j = -Radius To Radius
-                ' Assigning to Integer rounds each weight, so very small outer weights become 0.
                 gaussMatrix(k) = Math.Exp(-(i * i + j * j) / (2 * gSigma * gSigma)) / (2 * Math.PI * gSigma * gSigma) * 1000.0#
                 nuclear += gaussMatrix(k)
                 k += 1

@@ -32,8 +32,12 @@ Public Class gaoshiBLURTests
         blur.Radius = 5
         Dim wide = Picture(30, 12, 15, Color.Black)
         blur.MaskShadow(wide)
+        blur.Radius = 40
+        Dim widest = Picture(30, 12, 15, Color.Black)
+        blur.MaskShadow(widest)
         Assert.Equal(0, narrow.GetPixel(12, 6).R)
         Assert.True(wide.GetPixel(12, 6).R > 0)
+        Assert.True(widest.GetPixel(2, 6).R > wide.GetPixel(2, 6).R)
     End Sub
 
     ' Neighbours outside the picture take the centre pixel's value, and the weights add up to 1.
