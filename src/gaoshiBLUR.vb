@@ -7,7 +7,7 @@ Public Class gaoshiBLUR
     Public newbmp As Bitmap
     Private m_radius As Integer = 5
     Private gaussMatrix() As Double
-    Private nuclear As Double = 0
+    Private gaussSum As Double = 0
 
     <StructLayout(LayoutKind.Explicit)> _
     Structure rgbA
@@ -34,7 +34,7 @@ Public Class gaoshiBLUR
     Public Sub MaskShadow(bmp As Bitmap)
         ' The Radius setter only rebuilds the matrix when the value changes, so the default radius
         ' is built here on first use.
-        If nuclear = 0 Then MakeGaussMatrix()
+        If gaussSum = 0 Then MakeGaussMatrix()
 
         Dim rect As New Rectangle(0, 0, bmp.Width, bmp.Height)
         Dim bmpTemp As Bitmap = DirectCast(bmp.Clone(), Bitmap)
@@ -42,7 +42,7 @@ Public Class gaoshiBLUR
         Dim bmData2 As BitmapData = bmpTemp.LockBits(rect, ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
         Debug.Print(Radius)
         Debug.Print(bmData.Width.ToString)
-        Debug.Print(nuclear)
+        Debug.Print(gaussSum)
 
         Dim imgDataNum As Integer = (((bmp.Height * bmData.Stride) - 1) / 4)
         Dim ivalues() As Integer = New Integer(imgDataNum) {}
@@ -104,9 +104,9 @@ Public Class gaoshiBLUR
                     cpos = cpos + x
                 End If
 
-                ' Dividing each weight by their total, nuclear, turns them into fractions that add
+                ' Dividing each weight by their total, gaussSum, turns them into fractions that add
                 ' up to 1.
-                rd2 = gaussMatrix(n2) / nuclear
+                rd2 = gaussMatrix(n2) / gaussSum
                 rsum += dvalues(cpos).R * rd2
                 gsum += dvalues(cpos).G * rd2
                 bsum += dvalues(cpos).B * rd2
@@ -139,13 +139,13 @@ Public Class gaoshiBLUR
         ' Fill gaussian matrix
         Dim k As Integer = 0
         Dim i As Integer, j As Integer
-        nuclear = 0
+        gaussSum = 0
         ReDim gaussMatrix(gaussLength * gaussLength)
 
         For i = -Radius To Radius
             For j = -Radius To Radius
                 gaussMatrix(k) = Math.Exp(-(i * i + j * j) / (2 * gSigma * gSigma)) / (2 * Math.PI * gSigma * gSigma) * 1000.0#
-                nuclear += gaussMatrix(k)
+                gaussSum += gaussMatrix(k)
                 k += 1
             Next
         Next
