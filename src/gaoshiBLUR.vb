@@ -56,17 +56,17 @@ Public Class gaoshiBLUR
 
         Dim x As Long
         Dim y As Long
-        Dim xr As Long
         Dim yr As Long
+        Dim xr As Long
         Dim cx As Long
         Dim cy As Long
         Dim cpos As Long
 
         Dim gaussLength As Integer = Math.Pow(Radius * 2 + 1, 2)
-        Dim gaussLength2 As Integer = Radius * 2 + 1
+        Dim gaussWidth As Integer = Radius * 2 + 1
         Dim w As Long = bmp.Width
         Dim h As Long = bmp.Height
-        Dim n2 As Long
+        Dim k As Long
 
         For i = 0 To n 'convert to rgba value
             dvalues(i).col = pvalues(i)
@@ -81,16 +81,16 @@ Public Class gaoshiBLUR
             Dim bsum As Double = 0, gsum As Double = 0, rsum As Double = 0, asum As Double = 0
             Dim rd2 As Double
 
-            For n2 = 0 To gaussLength
+            For k = 0 To gaussLength
                 ' The kernel index is split into offsets from -Radius to Radius. With Radius 5
-                ' (side 11), n2 = 13 gives xr = -4 and yr = -3.
-                xr = Int(n2 / gaussLength2)
-                yr = n2 - xr * gaussLength2
-                xr = xr - Radius
+                ' (side 11), k = 13 gives yr = -4 and xr = -3.
+                yr = Int(k / gaussWidth)
+                xr = k - yr * gaussWidth
                 yr = yr - Radius
+                xr = xr - Radius
 
-                x = cx + yr
-                y = cy + xr
+                x = cx + xr
+                y = cy + yr
 
                 ' A neighbour outside the image takes the centre pixel's value, so edge pixels
                 ' still get the full total weight.
@@ -106,7 +106,7 @@ Public Class gaoshiBLUR
 
                 ' Dividing each weight by their total, gaussSum, turns them into fractions that add
                 ' up to 1.
-                rd2 = gaussMatrix(n2) / gaussSum
+                rd2 = gaussMatrix(k) / gaussSum
                 rsum += dvalues(cpos).R * rd2
                 gsum += dvalues(cpos).G * rd2
                 bsum += dvalues(cpos).B * rd2
@@ -134,13 +134,13 @@ Public Class gaoshiBLUR
         ' sigma 2.
         Dim gSigma As Double = (Radius / 2)
         If gSigma = 0 Then gSigma = 0.1
-        Dim gaussLength As Integer = Radius * 2 + 1
+        Dim gaussWidth As Integer = Radius * 2 + 1
 
         ' Fill gaussian matrix
         Dim k As Integer = 0
         Dim i As Integer, j As Integer
         gaussSum = 0
-        ReDim gaussMatrix(gaussLength * gaussLength)
+        ReDim gaussMatrix(gaussWidth * gaussWidth)
 
         For i = -Radius To Radius
             For j = -Radius To Radius
