@@ -79,7 +79,7 @@ Public Class gaoshiBLUR
             cy = Int(i / w)
             cx = i - cy * w
             Dim bsum As Double = 0, gsum As Double = 0, rsum As Double = 0, asum As Double = 0
-            Dim rd2 As Double
+            Dim weight As Double
 
             For k = 0 To gaussLength
                 ' The kernel index is split into offsets from -Radius to Radius. With Radius 5
@@ -106,11 +106,11 @@ Public Class gaoshiBLUR
 
                 ' Dividing each weight by their total, gaussSum, turns them into fractions that add
                 ' up to 1.
-                rd2 = gaussMatrix(k) / gaussSum
-                rsum += dvalues(cpos).R * rd2
-                gsum += dvalues(cpos).G * rd2
-                bsum += dvalues(cpos).B * rd2
-                asum += dvalues(cpos).A * rd2
+                weight = gaussMatrix(k) / gaussSum
+                rsum += dvalues(cpos).R * weight
+                gsum += dvalues(cpos).G * weight
+                bsum += dvalues(cpos).B * weight
+                asum += dvalues(cpos).A * weight
 
             Next
             rd(i).R = IIf(rsum > 255, 255, rsum)
