@@ -52,7 +52,6 @@ Public Class gaoshiBLUR
 
         Marshal.Copy(bmData2.Scan0, pvalues, 0, imgDataNum)
         Dim i As Long
-        Dim n As Long = imgDataNum
 
         Dim x As Long
         Dim y As Long
@@ -68,11 +67,11 @@ Public Class gaoshiBLUR
         Dim h As Long = bmp.Height
         Dim k As Long
 
-        For i = 0 To n 'convert to rgba value
+        For i = 0 To imgDataNum 'convert to rgba value
             dvalues(i).col = pvalues(i)
         Next
 
-        For i = 0 To n 'Do Gauss Blur
+        For i = 0 To imgDataNum 'Do Gauss Blur
             ' Pixels are treated as one row after another, which fits because a 32bpp row is
             ' exactly four bytes per pixel. For example, w = 100 and i = 250 give cy = 2 and cx =
             ' 50.
